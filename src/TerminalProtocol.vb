@@ -179,6 +179,11 @@ Public Class TerminalProtocol
             ReceiptPath = path & "\Receipts\"
             fifo = path & "\FIFO"
         End If
+        ' Mono maps no backslashes in folder calls, so the separators follow the platform.
+        JournalPath = JournalPath.Replace("\"c, IO.Path.DirectorySeparatorChar)
+        LogPath = LogPath.Replace("\"c, IO.Path.DirectorySeparatorChar)
+        ReceiptPath = ReceiptPath.Replace("\"c, IO.Path.DirectorySeparatorChar)
+        fifo = fifo.Replace("\"c, IO.Path.DirectorySeparatorChar)
 
         If Not Directory.Exists(JournalPath) Then
             Directory.CreateDirectory(JournalPath)
