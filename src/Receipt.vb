@@ -636,13 +636,14 @@ Module Receipt
         ElseIf (Mid(msg, 5, 1) = "1") Then
             ' Each entry is 31 chars: 20 of text, a 3-char currency code and an 8-char rate.
             ' Entries add up across rate records for the same header, because dccka_rate_idx is
-            ' reset only by a header record. At most 100 entries are kept per header.
+            ' reset only by a header record. They are stored from index 1, as DCC_CreateReceipt
+            ' reads them. At most 100 entries are kept per header.
             While ((zeichenidx < (msg.Length)) AndAlso (dccka_rate_idx < dccka_exrate.GetUpperBound(1)))
+                dccka_rate_idx += 1
                 dccka_kursXX_curtext(dccka_idx, dccka_rate_idx) = Mid(msg, zeichenidx, 20)
                 dccka_curcode(dccka_idx, dccka_rate_idx) = Mid(msg, zeichenidx + 20, 3)
                 dccka_exrate(dccka_idx, dccka_rate_idx) = Mid(msg, zeichenidx + 23, 8)
                 dccka_anzahl_kurse(dccka_idx) += 1
-                dccka_rate_idx += 1
                 zeichenidx += 31
             End While
 

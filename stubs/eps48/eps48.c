@@ -94,10 +94,10 @@ static char *next_receipt(void)
     return receipt_no;
 }
 
-/* A rate in millionths as width characters with a decimal comma: 1083500 gives "1,083500". */
+/* A rate in millionths as width characters with a decimal comma: 1083500 gives "1,083500" for 8. */
 static char *rate_text(long rate, int width, char *out)
 {
-    snprintf(out, 24, "%ld,%06ld", rate / 1000000, rate % 1000000);
+    snprintf(out, 24, "%ld,%06ld000", rate / 1000000, rate % 1000000);
     out[width] = 0;
     return out;
 }
