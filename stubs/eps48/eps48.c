@@ -2,8 +2,8 @@
  * Stand-in for the native EPS48 driver library (EPS48.dll, not to be had here) and for the
  * payment terminal behind it. It is not the real driver: it has the seven exports that
  * src/Eps48Driver.vb declares, and a plain terminal that builds its answers from the request
- * and from its own record of what it did since the last closing (../../../shared/TERMINAL.md
- * gives the messages). gcc builds it into libEPS48.so beside the assemblies (eps48.targets).
+ * and from its own record of what it did since the last closing, in the message layouts that
+ * src/ reads. gcc builds it into libEPS48.so beside the assemblies (eps48.targets).
  */
 #include <pthread.h>
 #include <stdio.h>
