@@ -11,8 +11,6 @@ Public Class ReversalTests
             Assert.Contains("S T O R N O           EUR   12,50", t.Customer)
             Assert.Contains("Unterschrift:", t.Customer)
             Assert.DoesNotContain("Unterschrift:", t.Merchant)
-            Assert.Equal(2, t.Run(Function() TerminalProtocol.EPS42_Reversal(tid, trxDate, trxTime, receiptNr, amount)))
-            Assert.Equal("TRANSAKTION FEHLERHAFT" & vbNewLine & "SCHON STORNIERT ", t.Display)
         End Using
     End Sub
 

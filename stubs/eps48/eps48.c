@@ -102,7 +102,8 @@ static char *rate_text(long rate, int width, char *out)
     return out;
 }
 
-static struct trx *record(int kind, int brand, long cents, const char *approval)
+/* Adds a sale or refund under the current receipt number to the terminal's record. */
+static void record(int kind, int brand, long cents, const char *approval)
 {
     struct trx *t = &trx[trx_count++ % 256];
     memset(t, 0, sizeof *t);
@@ -111,7 +112,6 @@ static struct trx *record(int kind, int brand, long cents, const char *approval)
     t->amount = cents;
     strcpy(t->receipt, receipt_no);
     snprintf(t->approval, sizeof t->approval, "%s", approval);
-    return t;
 }
 
 /* Queues an answer; the last final answer (not J, V or the repeat itself) is kept for A10W. */
