@@ -45,9 +45,7 @@ Public Class CreditTests
             t.Run(Function() TerminalProtocol.EPS42_EndOfDay_Debit())
             t.Run(Function() TerminalProtocol.EPS42_SendPayment(1000))
             t.Run(Function() TerminalProtocol.EPS42_SendPayment(500))
-            Dim tid As String = "", trxDate As String = "", trxTime As String = "", receiptNr As String = "", amount As String = ""
-            TerminalProtocol.EPS42_GetReversalData(tid, trxDate, trxTime, receiptNr, amount)
-            t.Run(Function() TerminalProtocol.EPS42_Reversal(tid, trxDate, trxTime, receiptNr, amount))
+            t.ReverseLast()
             Assert.Equal(3, t.Run(Function() TerminalProtocol.EPS42_EndOfDay_Debit()))
             Assert.Equal("TRANSAKTION ERFOLGREICH" & vbNewLine & "EUR        10,00", t.Display)
             Assert.Contains("KASSENABSCHLUSS", t.Merchant)
@@ -64,9 +62,7 @@ Public Class CreditTests
             t.Run(Function() TerminalProtocol.EPS42_Refund(5000))
             t.Run(Function() TerminalProtocol.EPS42_SendMessage(Dcc(1250)))
             t.Run(Function() TerminalProtocol.EPS42_SendMessage(Dcc(1000)))
-            Dim tid As String = "", trxDate As String = "", trxTime As String = "", receiptNr As String = "", amount As String = ""
-            TerminalProtocol.EPS42_GetReversalData(tid, trxDate, trxTime, receiptNr, amount)
-            t.Run(Function() TerminalProtocol.EPS42_Reversal(tid, trxDate, trxTime, receiptNr, "00001000"))
+            t.ReverseLast("00001000")
             Assert.Equal(3, t.Run(Function() TerminalProtocol.EPS42_EndOfDay_Credit()))
             Assert.Equal("TRANSAKTION ERFOLGREICH" & vbNewLine & "KASSENABSCHLUSS ", t.Display)
             Assert.Contains("KASSENABSCHLUSS", t.Merchant)

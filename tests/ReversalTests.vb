@@ -35,9 +35,8 @@ Public Class ReversalTests
             Assert.Contains("Genehmigungsnummer:ABC123", t.Merchant)
             Assert.Contains("BETRAG               EUR    30,00", t.Merchant)
             Assert.Contains("Unterschrift:", t.Merchant)
-            Dim tid As String = "", trxDate As String = "", trxTime As String = "", receiptNr As String = "", amount As String = ""
-            TerminalProtocol.EPS42_GetReversalData(tid, trxDate, trxTime, receiptNr, amount)
-            Assert.Equal(3, t.Run(Function() TerminalProtocol.EPS42_Reversal(tid, trxDate, trxTime, receiptNr, "00003000")))
+            Dim receiptNr As String = TerminalProtocol.Reversal_ReceiptNr
+            Assert.Equal(3, t.ReverseLast("00003000"))
             Assert.Contains("STORNO", t.Merchant)
             Assert.Contains("Referenzbeleg Nr.:" & receiptNr, t.Merchant)
             Assert.Contains("Unterschrift:", t.Customer)

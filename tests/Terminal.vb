@@ -38,6 +38,16 @@ Public Class Terminal
         Return State
     End Function
 
+    ''' <summary>
+    ''' Reverses the last transaction with the values of EPS42_GetReversalData; amount replaces
+    ''' theirs where the last answer left none.
+    ''' </summary>
+    Public Function ReverseLast(Optional ByVal amount As String = "") As Integer
+        Dim tid As String = "", trxDate As String = "", trxTime As String = "", receiptNr As String = "", lastAmount As String = ""
+        TerminalProtocol.EPS42_GetReversalData(tid, trxDate, trxTime, receiptNr, lastAmount)
+        Return Run(Function() TerminalProtocol.EPS42_Reversal(tid, trxDate, trxTime, receiptNr, If(amount = "", lastAmount, amount)))
+    End Function
+
     Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
         Dim deadline As DateTime = Now.AddSeconds(10)
         While Not condition() AndAlso Now < deadline
