@@ -497,7 +497,7 @@ Public Class TerminalProtocol
         buf = vbNewLine & Mid(jmessage, 5, 33)
         If jmessage.Length > 38 Then
             buf = buf & vbNewLine & Mid(jmessage, 39, 33)
-            If jmessage.Length > 80 Then
+            If jmessage.Length > 72 Then
                 buf = buf & vbNewLine & Mid(jmessage, 73, 33)
             End If
         End If
