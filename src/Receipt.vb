@@ -116,7 +116,7 @@ Module Receipt
         Dim r_need_duplicate As Boolean = False
 
         Dim erg_rueckerstattung As String
-        Dim em_senseMsg As String
+        Dim embedded_msg As String
 
         duplicate_receipt = False
 
@@ -352,9 +352,9 @@ Module Receipt
                 Case "P"
                     ' payment processing
                     If (erg_rueckerstattung = "W") Then
-                        em_senseMsg = Mid(msg, 64)
-                        If ((Mid(em_senseMsg, 1, 1) = "P") Or (Mid(em_senseMsg, 1, 1) = "M")) Then
-                            msg = em_senseMsg
+                        embedded_msg = Mid(msg, 64)
+                        If ((Mid(embedded_msg, 1, 1) = "P") Or (Mid(embedded_msg, 1, 1) = "M")) Then
+                            msg = embedded_msg
                             duplicate_receipt = True
                             ' Restarts the Do with the message embedded from position 64, marked
                             ' as a duplicate. If that message is again a W wrapper, it is

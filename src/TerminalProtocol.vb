@@ -696,7 +696,7 @@ Public Class TerminalProtocol
     ''' clear the bits it has handled.
     ''' </summary>
     Public Shared Sub EPS42_WaitForResponses(ByRef ChangedResponse As Integer, ByRef EPS48State As Short, ByRef EPS42State As Integer, ByRef display_text As String, ByRef customer_receipt As String, ByRef merchant_receipt As String, ByRef origresponse As String)
-        Dim msg2 As String
+        Dim embedded_msg As String
         Dim msg As String
         Dim state As Short
         ' Until the first message arrives in this call, time holds the default DateTime. It is
@@ -851,14 +851,14 @@ Public Class TerminalProtocol
                                     ' starts at position 64. Its text offset depends on its
                                     ' type, using the same offsets as the direct handling of
                                     ' N, L, S, P, M, T and U below.
-                                    msg2 = Mid(msg, 64)
-                                    Select Case Mid(msg2, 1, 1)
+                                    embedded_msg = Mid(msg, 64)
+                                    Select Case Mid(embedded_msg, 1, 1)
                                         Case "N", "L", "S"
                                             Dim errtext As String
-                                            If Mid(msg2, 1, 1) = "N" Then
-                                                errtext = Mid(msg2, 5, 16)
+                                            If Mid(embedded_msg, 1, 1) = "N" Then
+                                                errtext = Mid(embedded_msg, 5, 16)
                                             Else
-                                                errtext = Mid(msg2, 6, 16)
+                                                errtext = Mid(embedded_msg, 6, 16)
                                             End If
                                             If errtext <> "" Then
                                                 display_text = "ERGEBNISABFRAGE:" & vbNewLine & "Letztes Ergebnis negativ!" & vbNewLine & "(" & Trim(Umlaute(errtext)) & ")"
@@ -867,14 +867,14 @@ Public Class TerminalProtocol
                                             End If
                                         Case Else
                                             Dim restext As String = ""
-                                            If Mid(msg2, 1, 1) = "P" Then
-                                                restext = Mid(msg2, 45, 16)                                       'P MESSAGE
-                                            ElseIf Mid(msg2, 1, 1) = "M" Then
-                                                restext = Mid(msg2, 131, 16)                                       'M MESSAGE
-                                            ElseIf Mid(msg2, 1, 1) = "T" Then
-                                                restext = Mid(msg2, 16, 16)                                       'T MESSAGE
-                                            ElseIf Mid(msg2, 1, 1) = "U" Then
-                                                restext = Mid(msg2, 8, 20)                                       'U MESSAGE
+                                            If Mid(embedded_msg, 1, 1) = "P" Then
+                                                restext = Mid(embedded_msg, 45, 16)                                       'P MESSAGE
+                                            ElseIf Mid(embedded_msg, 1, 1) = "M" Then
+                                                restext = Mid(embedded_msg, 131, 16)                                       'M MESSAGE
+                                            ElseIf Mid(embedded_msg, 1, 1) = "T" Then
+                                                restext = Mid(embedded_msg, 16, 16)                                       'T MESSAGE
+                                            ElseIf Mid(embedded_msg, 1, 1) = "U" Then
+                                                restext = Mid(embedded_msg, 8, 20)                                       'U MESSAGE
                                             End If
                                             If restext <> "" Then
                                                 display_text = "ERGEBNISABFRAGE:" & vbNewLine & "Letztes Ergebnis positiv!" & vbNewLine & "(" & Trim(Umlaute(restext)) & ")"
