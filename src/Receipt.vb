@@ -115,7 +115,7 @@ Module Receipt
 
         Dim r_need_duplicate As Boolean = False
 
-        Dim erg_rueckerstattung As String
+        Dim status As String
         Dim embedded_msg As String
 
         duplicate_receipt = False
@@ -213,10 +213,10 @@ Module Receipt
 
         ' Runs once; only the W case below repeats it.
         Do
-            erg_rueckerstattung = Mid(msg, 4, 1)
+            status = Mid(msg, 4, 1)
             Select Case Mid(msg, 1, 1)
                 Case "M"
-                    If (erg_rueckerstattung = "9") Then
+                    If (status = "9") Then
                         r_need_duplicate = True
                         ' orig_receipt_nr is a module field and is not cleared here, so a value
                         ' set before this call is reused. "000000" only fills an empty one.
@@ -258,7 +258,7 @@ Module Receipt
                         ' On the customer copy, the date and signature block appears only for
                         ' status 9 or 8. The merchant branch prints it in exactly the other cases,
                         ' so each M receipt carries it on one copy only.
-                        If (r_need_duplicate OrElse (erg_rueckerstattung = "8")) Then
+                        If (r_need_duplicate OrElse (status = "8")) Then
                             ' Positions 186..193 are read as yyyyMMdd and 195..198 as HHmm, and
                             ' printed as dd.mm.yyyy hh:mm. A year not starting with "20" counts as
                             ' absent, and the placeholder is printed instead.
@@ -322,7 +322,7 @@ Module Receipt
                         End If
                         ' Reversal date and time are taken only for status 2 with more than one
                         ' block. numFIelds stays 0 when the message is too short to hold blocks.
-                        If ((erg_rueckerstattung = "2") AndAlso (numFIelds > 1)) Then
+                        If ((status = "2") AndAlso (numFIelds > 1)) Then
                             If (Mid(msg, 186, 2) = "20") Then
                                 TerminalProtocol.Reversal_Date = Mid(msg, 186, 8)
                                 TerminalProtocol.Reversal_Time = Mid(msg, 195, 6)
@@ -332,7 +332,7 @@ Module Receipt
                         ' The counterpart of the customer-copy condition above: status 9 or 8
                         ' leaves this block to the customer copy.
                         If Not (r_need_duplicate) Then
-                            If (erg_rueckerstattung <> "8") Then
+                            If (status <> "8") Then
                                 If (Mid(msg, 186, 2) = "20") Then
                                     new_receipt = new_receipt + Mid(msg, 192, 2) + "." + Mid(msg, 190, 2) + "." + Mid(msg, 186, 4) + " " + Mid(msg, 195, 2) + ":" + Mid(msg, 197, 2) + "                 " + Chr(13) + Chr(10)
                                 Else
@@ -351,7 +351,7 @@ Module Receipt
                     End If
                 Case "P"
                     ' payment processing
-                    If (erg_rueckerstattung = "W") Then
+                    If (status = "W") Then
                         embedded_msg = Mid(msg, 64)
                         If ((Mid(embedded_msg, 1, 1) = "P") Or (Mid(embedded_msg, 1, 1) = "M")) Then
                             msg = embedded_msg
@@ -364,13 +364,13 @@ Module Receipt
                             Continue Do
                         End If
                     Else
-                        If (erg_rueckerstattung = "S") Then
+                        If (status = "S") Then
                             r_need_duplicate = True
                         End If
                     End If
 
                     ' Only these statuses print a payment receipt; S and D print as cancellations.
-                    If ((erg_rueckerstattung = "0") Or (erg_rueckerstattung = "F") Or (erg_rueckerstattung = "N") Or (erg_rueckerstattung = "S") Or (erg_rueckerstattung = "7") Or (erg_rueckerstattung = "D")) Then
+                    If ((status = "0") Or (status = "F") Or (status = "N") Or (status = "S") Or (status = "7") Or (status = "D")) Then
                         Dim pay_method_code As String = Mid(msg, 45, 3)
 
                         Dim card_type As Integer = 0
@@ -380,7 +380,7 @@ Module Receipt
 
                         Select Case (pay_method_code)
                             Case "B-K"
-                                If (erg_rueckerstattung = "7") Then
+                                If (status = "7") Then
                                     card_type_text = "Flottenkarte"
                                 Else
                                     card_type_text = "Maestro"
@@ -413,7 +413,7 @@ Module Receipt
                         End Select
 
 
-                        If ((erg_rueckerstattung = "S") Or (erg_rueckerstattung = "D")) Then
+                        If ((status = "S") Or (status = "D")) Then
                             pay_method_text = "S T O R N O"
                         Else
                             pay_method_text = "B E Z A H L T"
@@ -481,7 +481,7 @@ Module Receipt
                         new_receipt += "                                 " + Chr(13) + Chr(10)
                         ' Status N puts the signature on the merchant copy (Card_Signature 1);
                         ' status S puts it on the customer copy (2).
-                        If (erg_rueckerstattung = "N") Then
+                        If (status = "N") Then
                             If (ReceiptType = ReceiptTypes.Haendler) Then
                                 TerminalProtocol.Card_Signature = 1
                                 new_receipt += "Unterschrift:                    " + Chr(13) + Chr(10)
@@ -489,7 +489,7 @@ Module Receipt
                                 new_receipt += "                                 " + Chr(13) + Chr(10)
                                 new_receipt += "                                 " + Chr(13) + Chr(10)
                             End If
-                        ElseIf (erg_rueckerstattung = "S") Then
+                        ElseIf (status = "S") Then
                             If (ReceiptType = ReceiptTypes.Kunde) Then
                                 TerminalProtocol.Card_Signature = 2
                                 new_receipt += "Unterschrift:                    " + Chr(13) + Chr(10)
@@ -498,7 +498,7 @@ Module Receipt
                                 new_receipt += "                                 " + Chr(13) + Chr(10)
                             End If
                         End If
-                    ElseIf (erg_rueckerstattung = "2") Then
+                    ElseIf (status = "2") Then
                         If (ReceiptType = ReceiptTypes.Haendler) Then
                             ' Merchant copy only; the customer copy of a closing is an empty
                             ' receipt. The time printed comes from the local clock, not from the
@@ -511,7 +511,7 @@ Module Receipt
                             new_receipt = new_receipt + Format(Now, "dd.MM.yyyy HH:mm") + Chr(13) + Chr(10) + Chr(13) + Chr(10) + Mid(msg, 45, 16) + Chr(13) + Chr(10)
                         Else
                         End If
-                    ElseIf (erg_rueckerstattung = "Q") Then
+                    ElseIf (status = "Q") Then
                         If (ReceiptType = ReceiptTypes.Haendler) Then
                             Try
                                 dccka_numcs = Mid(msg, 62, 2)
