@@ -104,9 +104,9 @@ Module Receipt
     Private Sub ShowReceipt(ByVal msg As String, ByVal v_dcc_msg As String, ByRef resulting_receipt As String)
         ' DCC lines go in 1..card_common_idx; index 0 is not used.
         Dim card_common(100) As String
-        Dim card_common_idx, card_common_idx2, numFIelds As Integer
+        Dim card_common_idx, card_common_idx2, numFields As Integer
 
-        Dim FIeldsArray() As String
+        Dim FieldsArray() As String
         Dim fld As String
         Dim sepCharArray(1) As Char
         Dim new_fld As String
@@ -190,12 +190,12 @@ Module Receipt
                 sepCharArray(0) = " "
                 sepCharArray(1) = " "
 
-                FIeldsArray = fld.Split(sepCharArray)
+                FieldsArray = fld.Split(sepCharArray)
 
                 card_common_idx = card_common_idx + 1
                 card_common(card_common_idx) = ""
                 card_common_idx2 = card_common_idx
-                For Each new_fld In FIeldsArray
+                For Each new_fld In FieldsArray
                     If ((card_common(card_common_idx2) + " " + new_fld).Length > 32) Then
                         card_common_idx2 = card_common_idx2 + 1
                         card_common(card_common_idx2) = new_fld
@@ -240,13 +240,13 @@ Module Receipt
                         new_receipt = new_receipt + Mid(msg, 26, 21) + "-(" + Mid(msg, 52, 1) + ")   " + Mid(msg, 47, 5) + Chr(13) + Chr(10)
                         new_receipt = new_receipt + Mid(msg, 53, 16) + " Beleg-Nr.:" + Mid(msg, 77, 6) + Chr(13) + Chr(10)
                         If (msg.Length > 152) Then
-                            numFIelds = CInt(Mid(msg, 152, 1))
-                            If (numFIelds > 0) Then
+                            numFields = CInt(Mid(msg, 152, 1))
+                            If (numFields > 0) Then
                                 ' card_common_idx is reused here as the loop counter, so the DCC
                                 ' lines must already be written above this point. Moving that
                                 ' output below this loop would print the wrong number of them. The
                                 ' same holds for the loops further down.
-                                For card_common_idx = 1 To numFIelds
+                                For card_common_idx = 1 To numFields
                                     new_receipt = new_receipt + Mid(msg, 153 + (card_common_idx - 1) * 33, 33) + Chr(13) + Chr(10)
                                     If (card_common_idx = 1) Then
                                         TerminalProtocol.CardType_CardType = Mid(msg, 183, 3)
@@ -310,9 +310,9 @@ Module Receipt
                         End If
                         new_receipt += "                                 " + Chr(13) + Chr(10)
                         If (msg.Length > 153) Then
-                            numFIelds = CInt(Mid(msg, 152, 1))
-                            If (numFIelds > 0) Then
-                                For card_common_idx = 1 To numFIelds
+                            numFields = CInt(Mid(msg, 152, 1))
+                            If (numFields > 0) Then
+                                For card_common_idx = 1 To numFields
                                     new_receipt = new_receipt + Mid(msg, 153 + (card_common_idx - 1) * 33, 33) + Chr(13) + Chr(10)
                                     If (card_common_idx = 1) Then
                                         TerminalProtocol.CardType_CardType = Mid(msg, 183, 3)
@@ -321,8 +321,8 @@ Module Receipt
                             End If
                         End If
                         ' Reversal date and time are taken only for status 2 with more than one
-                        ' block. numFIelds stays 0 when the message is too short to hold blocks.
-                        If ((status = "2") AndAlso (numFIelds > 1)) Then
+                        ' block. numFields stays 0 when the message is too short to hold blocks.
+                        If ((status = "2") AndAlso (numFields > 1)) Then
                             If (Mid(msg, 186, 2) = "20") Then
                                 TerminalProtocol.Reversal_Date = Mid(msg, 186, 8)
                                 TerminalProtocol.Reversal_Time = Mid(msg, 195, 6)
@@ -468,9 +468,9 @@ Module Receipt
                             ' position 64. A non-digit makes CInt throw, and nothing here catches
                             ' it. The card type sits 30 chars into the first block, as with
                             ' position 183 in M messages.
-                            numFIelds = CInt(Mid(msg, 63, 1))
-                            If (numFIelds > 0) Then
-                                For card_common_idx = 1 To numFIelds
+                            numFields = CInt(Mid(msg, 63, 1))
+                            If (numFields > 0) Then
+                                For card_common_idx = 1 To numFields
                                     new_receipt = new_receipt + Mid(msg, 64 + (card_common_idx - 1) * 33, 33) + Chr(13) + Chr(10)
                                     If (card_common_idx = 1) Then
                                         TerminalProtocol.CardType_CardType = Mid(msg, 94, 3)
