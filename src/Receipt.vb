@@ -110,7 +110,7 @@ Module Receipt
         Dim fld As String
         Dim sepCharArray(1) As Char
         Dim new_fld As String
-        Dim dhbuf As String = ""
+        Dim dcc_amount As String = ""
         Dim duplicate_receipt As Boolean
 
         Dim r_need_duplicate As Boolean = False
@@ -127,20 +127,20 @@ Module Receipt
 
         If (v_dcc_msg <> "") Then
             card_common(1) = ""
-            dhbuf = Mid(v_dcc_msg, 8, 13)
+            dcc_amount = Mid(v_dcc_msg, 8, 13)
             ' Strips leading zeros but keeps the zero just before the comma: "0000000000,99"
             ' becomes "0,99". The result is reused for the foreign amount on the merchant amount
             ' line and the P status line.
-            While dhbuf.Length > 1
-                If ((Mid(dhbuf, 1, 1) = "0") AndAlso (Mid(dhbuf, 2, 1) <> ",")) Then
-                    dhbuf = Mid(dhbuf, 2)
+            While dcc_amount.Length > 1
+                If ((Mid(dcc_amount, 1, 1) = "0") AndAlso (Mid(dcc_amount, 2, 1) <> ",")) Then
+                    dcc_amount = Mid(dcc_amount, 2)
                 Else
                     Exit While
                 End If
             End While
             If (ReceiptType = ReceiptTypes.Kunde) Then
 
-                card_common(2) = "Payment Amount: " + Microsoft.VisualBasic.Right("                   " + Mid(v_dcc_msg, 5, 3) + " " + dhbuf, 17)
+                card_common(2) = "Payment Amount: " + Microsoft.VisualBasic.Right("                   " + Mid(v_dcc_msg, 5, 3) + " " + dcc_amount, 17)
                 card_common(3) = ""
                 card_common_idx = 3
             Else
@@ -298,7 +298,7 @@ Module Receipt
                         If (v_dcc_msg <> "") Then
                             ' The currency code and amount are right-aligned in 13 columns after
                             ' the 20-char text, making 33.
-                            new_receipt = new_receipt + Mid(msg, 89, 20) + Microsoft.VisualBasic.Right("               " + Mid(v_dcc_msg, 5, 3) + " " + dhbuf, 13) + Chr(13) + Chr(10)
+                            new_receipt = new_receipt + Mid(msg, 89, 20) + Microsoft.VisualBasic.Right("               " + Mid(v_dcc_msg, 5, 3) + " " + dcc_amount, 13) + Chr(13) + Chr(10)
                         Else
                             ' "000123" and "45" print as " EUR   123,45" after the 20-char text.
                             new_receipt = new_receipt + Mid(msg, 89, 20) + " EUR" + Trim0(Mid(msg, 109, 6)) + "," + Mid(msg, 115, 2) + Chr(13) + Chr(10)
@@ -424,7 +424,7 @@ Module Receipt
                             If (ReceiptType = ReceiptTypes.Kunde) Then
                             Else
                                 Dim buf As String
-                                buf = Mid(v_dcc_msg, 5, 3) + " " + dhbuf
+                                buf = Mid(v_dcc_msg, 5, 3) + " " + dcc_amount
                                 ' Pads the status word to 25 columns before the foreign amount.
                                 ' The customer copy shows that amount in the DCC block instead.
                                 pay_method_text = pay_method_text + Microsoft.VisualBasic.Space(25 - pay_method_text.Length) + buf
