@@ -70,8 +70,6 @@ Module Receipt
     ''' prints as "0,00".
     ''' </summary>
     Private Function detailed_amount(ByVal dezbuf As String) As String
-        Dim result As String
-        Dim formattedAmount As String
         Dim intAmount As UInteger
 
         If dezbuf = "" Then
@@ -89,10 +87,7 @@ Module Receipt
         ElseIf (intAmount < 100) Then
             Return "0," + CStr(intAmount)
         Else
-            formattedAmount = "," + Right("0" + CStr(intAmount Mod 100), 2)
-            result = CStr(intAmount \ 100) + formattedAmount
-
-            Return result
+            Return CStr(intAmount \ 100) + "," + Right("0" + CStr(intAmount Mod 100), 2)
         End If
     End Function
 
@@ -108,7 +103,6 @@ Module Receipt
 
         Dim FieldsArray() As String
         Dim fld As String
-        Dim sepCharArray(1) As Char
         Dim new_fld As String
         Dim dcc_amount As String = ""
         Dim duplicate_receipt As Boolean
@@ -187,10 +181,7 @@ Module Receipt
             ' spaces yields empty words.
             fld = Mid(v_dcc_msg, 101)
             If (fld <> "") Then
-                sepCharArray(0) = " "
-                sepCharArray(1) = " "
-
-                FieldsArray = fld.Split(sepCharArray)
+                FieldsArray = fld.Split(" "c)
 
                 card_common_idx = card_common_idx + 1
                 card_common(card_common_idx) = ""
@@ -681,7 +672,6 @@ Module Receipt
     ''' </summary>
     Public Function DCC_CreateReceipt() As String
         Dim dcc_beleg As String
-        Dim narr As Integer
         Dim k_idx, kr_idx As Integer
         Dim same_rates As Boolean
 
@@ -716,8 +706,7 @@ Module Receipt
                 Next
             End If
             If (same_rates) Then
-                narr = dccka_idx
-                For k_idx = 1 To narr
+                For k_idx = 1 To dccka_idx
                     dcc_beleg = dcc_beleg + Center33(dccka_brandname(k_idx)) + Chr(13) + Chr(10)
                 Next
                 dcc_beleg = dcc_beleg + "                                 " & Chr(13) & Chr(10) & _
@@ -733,8 +722,7 @@ Module Receipt
                     Next
                 End If
             Else
-                narr = dccka_idx
-                For k_idx = 1 To narr
+                For k_idx = 1 To dccka_idx
                     dcc_beleg = dcc_beleg + Center33(dccka_brandname(k_idx)) + Chr(13) + Chr(10) + _
                                 "                                 " + Chr(13) + Chr(10) + _
                                 "             1 EUR =             " + Chr(13) + Chr(10) + _
