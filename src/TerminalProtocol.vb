@@ -343,18 +343,12 @@ Public Class TerminalProtocol
     End Function
 
     Public Shared Function EPS42_EndOfDay_Credit() As Integer
-        Dim ret_val As Integer = 0
-
         DeleteTrxData()
-        ret_val = EPS42_SendMessage("R0006010990000000000000")
-        Return ret_val
+        Return EPS42_SendMessage("R0006010990000000000000")
     End Function
     Public Shared Function EPS42_EndOfDay_Debit() As Integer
-        Dim ret_val As Integer = 0
-
         DeleteTrxData()
-        ret_val = EPS42_SendMessage("A1150000000000001099000000")
-        Return ret_val
+        Return EPS42_SendMessage("A1150000000000001099000000")
     End Function
 
     ''' <summary>
@@ -409,8 +403,7 @@ Public Class TerminalProtocol
 
         ' Set before the send, so it holds this receipt number even if sending fails.
         Receipt.orig_receipt_nr = receipt_nr
-        ret_val = EPS42_SendMessage("A11S" & amount & "00001099000000" & tid & " " & trxDate & " " & trxTime & " " & receipt_nr)
-        Return ret_val
+        Return EPS42_SendMessage("A11S" & amount & "00001099000000" & tid & " " & trxDate & " " & trxTime & " " & receipt_nr)
     End Function
 
     Public Shared Function EPS42_Refund(ByVal amount As Integer) As Integer
@@ -424,8 +417,7 @@ Public Class TerminalProtocol
             Return ret_val
         Else
             amountstr = Right("00000000" & amount, 8)
-            ret_val = EPS42_SendMessage("K1106080" & amountstr & "00000000010000000")
-            Return ret_val
+            Return EPS42_SendMessage("K1106080" & amountstr & "00000000010000000")
         End If
     End Function
 
@@ -447,32 +439,22 @@ Public Class TerminalProtocol
             Return ret_val
         End If
         amountstr = Right("00000000" & amount, 8)
-        ret_val = EPS42_SendMessage("K1106050" & amountstr & "0000000001" & auth_num & "0")
-        Return ret_val
+        Return EPS42_SendMessage("K1106050" & amountstr & "0000000001" & auth_num & "0")
     End Function
 
     Public Shared Function EPS42_DCCExchangeRates() As Integer
-        Dim ret_val As Integer = 0
-
         DeleteTrxData()
-        ret_val = EPS42_SendMessage("A11Q0000000060000099000000")
-        Return ret_val
+        Return EPS42_SendMessage("A11Q0000000060000099000000")
     End Function
 
     Public Shared Function EPS42_LoyaltyQuery() As Integer
-        Dim ret_val As Integer = 0
-
         DeleteTrxData()
-        ret_val = EPS42_SendMessage("A11T00000000600010992100")
-        Return ret_val
+        Return EPS42_SendMessage("A11T00000000600010992100")
     End Function
 
     Public Shared Function EPS42_Loyalty_ReturnCard() As Integer
-        Dim ret_val As Integer = 0
-
         DeleteTrxData()
-        ret_val = EPS42_SendMessage("A11T00000000000010993100")
-        Return ret_val
+        Return EPS42_SendMessage("A11T00000000000010993100")
     End Function
 
     ''' <summary>
@@ -480,10 +462,7 @@ Public Class TerminalProtocol
     ''' stay available.
     ''' </summary>
     Public Shared Function EPS42_RepeatLastResult() As Integer
-        Dim ret_val As Integer = 0
-
-        ret_val = EPS42_SendMessage("A10W0000000000000099000000")
-        Return ret_val
+        Return EPS42_SendMessage("A10W0000000000000099000000")
     End Function
 
     Private Shared Sub AddJournal(ByVal jmessage As String)
