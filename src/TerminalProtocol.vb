@@ -684,10 +684,10 @@ Public Class TerminalProtocol
         Dim time As DateTime
         Dim EPS48_status As Short = 0
         Dim realLen As Integer
-        ' m is declared outside the loop, so it keeps the last computed state from one pass to
-        ' the next. Branches that do not assign it leave EPS42State unchanged when it is
+        ' new_state is declared outside the loop, so it keeps the last computed state from one
+        ' pass to the next. Branches that do not assign it leave EPS42State unchanged when it is
         ' compared below.
-        Dim m As Integer
+        Dim new_state As Integer
 
         While True
             If Stop_EPS42 = True Then
@@ -720,16 +720,16 @@ Public Class TerminalProtocol
                 If TrxInProgress = True Then
                     TrxInProgress = False
                 End If
-                m = EPS42_States.TERMINAL_NOT_READY
-                If m <> EPS42State Then
-                    EPS42State = m
+                new_state = EPS42_States.TERMINAL_NOT_READY
+                If new_state <> EPS42State Then
+                    EPS42State = new_state
                     ChangedResponse = ChangedResponse Or RESPONSE_STATE
                 End If
             Else
                 ' TrxInProgress is a one-shot flag. It is reported once and then cleared, and
-                ' m keeps the in-progress state on later passes.
+                ' new_state keeps the in-progress state on later passes.
                 If TrxInProgress Then
-                    m = EPS42_States.TRANSACTION_IN_PROGRESS
+                    new_state = EPS42_States.TRANSACTION_IN_PROGRESS
                     display_text = "Transaktion läuft..."
                     ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY
                     TrxInProgress = False
@@ -739,12 +739,12 @@ Public Class TerminalProtocol
                     If display_text = "Terminal nicht angeschlossen" Then
                         display_text = "Betriebsbereit"
                         ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY
-                        m = EPS42_States.IDLE_MODE
+                        new_state = EPS42_States.IDLE_MODE
                     End If
                 End If
 
-                If m <> EPS42State Then
-                    EPS42State = m
+                If new_state <> EPS42State Then
+                    EPS42State = new_state
                     ChangedResponse = ChangedResponse Or RESPONSE_STATE
                 End If
 
@@ -788,7 +788,7 @@ Public Class TerminalProtocol
                             End If
 
                             time = Now
-                            m = EPS42_States.TRANSACTION_SUCCESSFUL
+                            new_state = EPS42_States.TRANSACTION_SUCCESSFUL
                             display_text = "KURSABFRAGE" & vbNewLine & "ABGESCHLOSSEN"
                             If merchant_receipt = "" Then
                                 ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY
@@ -798,7 +798,7 @@ Public Class TerminalProtocol
                         End If
                     Else
                         If Mid(msg, 1, 1) = "M" Then  ' successful response
-                            m = EPS42_States.TRANSACTION_SUCCESSFUL
+                            new_state = EPS42_States.TRANSACTION_SUCCESSFUL
                             origresponse = msg
                             display_text = "TRANSAKTION ERFOLGREICH" & vbNewLine & Umlaute(Mid(msg, 131, 16))
 
@@ -823,7 +823,7 @@ Public Class TerminalProtocol
                                 Receipt.SetReceipt(msg, v_dcc_msg, merchant_receipt)
                                 ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY
                             Else  'P-Message
-                                m = EPS42_States.TRANSACTION_SUCCESSFUL
+                                new_state = EPS42_States.TRANSACTION_SUCCESSFUL
                                 origresponse = msg
                                 If Mid(msg, 4, 1) = "W" Then                                    ' RepeatQuery()
                                     ' For the repeat-last-result reply, the earlier response
@@ -900,7 +900,7 @@ Public Class TerminalProtocol
                             End If
 
                         ElseIf Mid(msg, 1, 1) = "N" Then
-                            m = EPS42_States.TRANSACTION_ABORTED
+                            new_state = EPS42_States.TRANSACTION_ABORTED
                             origresponse = msg
                             display_text = "TRANSAKTION FEHLERHAFT" & vbNewLine & Umlaute(Mid(msg, 5, 16))
                             ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY
@@ -908,7 +908,7 @@ Public Class TerminalProtocol
                             customer_receipt = ""
 
                         ElseIf Mid(msg, 1, 1) = "L" Then
-                            m = EPS42_States.TRANSACTION_ABORTED
+                            new_state = EPS42_States.TRANSACTION_ABORTED
                             origresponse = msg
                             ' A "1" at position 22 means a receipt number follows. It is
                             ' everything from position 23 to the end.
@@ -922,7 +922,7 @@ Public Class TerminalProtocol
                             customer_receipt = ""
 
                         ElseIf Mid(msg, 1, 1) = "S" Then
-                            m = EPS42_States.TRANSACTION_ABORTED
+                            new_state = EPS42_States.TRANSACTION_ABORTED
                             origresponse = msg
                             display_text = "TRANSAKTION FEHLERHAFT" & vbNewLine & Umlaute(Mid(msg, 6, 16))
                             ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY
@@ -930,7 +930,7 @@ Public Class TerminalProtocol
                             customer_receipt = ""
 
                         ElseIf Mid(msg, 1, 1) = "T" Then
-                            m = EPS42_States.TRANSACTION_SUCCESSFUL
+                            new_state = EPS42_States.TRANSACTION_SUCCESSFUL
                             origresponse = msg
                             display_text = "TRANSAKTION ERFOLGREICH" & vbNewLine & Umlaute(Mid(msg, 16, 16))
                             customer_receipt = ""
@@ -940,15 +940,15 @@ Public Class TerminalProtocol
                             ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY Or RESPONSE_RECEIPT
 
                         ElseIf Mid(msg, 1, 1) = "U" Then
-                            m = EPS42_States.TRANSACTION_SUCCESSFUL
+                            new_state = EPS42_States.TRANSACTION_SUCCESSFUL
                             customer_receipt = ""
                             Receipt.ReceiptType = Receipt.ReceiptTypes.Haendler
                             Receipt.SetReceipt(msg, v_msg, merchant_receipt)
                             SaveReceipts(merchant_receipt, customer_receipt)
                             ChangedResponse = ChangedResponse Or RESPONSE_RECEIPT
                         End If
-                        If m <> EPS42State Then
-                            EPS42State = m
+                        If new_state <> EPS42State Then
+                            EPS42State = new_state
                             ChangedResponse = ChangedResponse Or RESPONSE_STATE
                         End If
                     End If
@@ -957,9 +957,9 @@ Public Class TerminalProtocol
                 ' A driver error sets the state to -1, which is outside EPS42_States. Like a
                 ' final state, it returns to idle after the 10 s timeout.
                 If EPS48_status = -1 Then ' ERROR
-                    m = -1
-                    If m <> EPS42State Then
-                        EPS42State = m
+                    new_state = -1
+                    If new_state <> EPS42State Then
+                        EPS42State = new_state
                         ChangedResponse = ChangedResponse Or RESPONSE_STATE
                     End If
                 End If
@@ -975,9 +975,9 @@ Public Class TerminalProtocol
 
                     If timeout_counter > 10 Then
                         display_text = "BETRIEBSBEREIT"
-                        m = EPS42_States.IDLE_MODE
-                        If m <> EPS42State Then
-                            EPS42State = m
+                        new_state = EPS42_States.IDLE_MODE
+                        If new_state <> EPS42State Then
+                            EPS42State = new_state
                             ChangedResponse = ChangedResponse Or RESPONSE_STATE Or RESPONSE_DISPLAY
                         Else
                             ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY
@@ -991,13 +991,13 @@ Public Class TerminalProtocol
                     ' TRANSACTION_TIMEOUT. That state is then reset to idle by the 10 s rule
                     ' on a later pass.
                     If timeout_counter > 62 Then
-                        m = EPS42_States.TRANSACTION_TIMEOUT
+                        new_state = EPS42_States.TRANSACTION_TIMEOUT
                         display_text = "B-KASSE??"
                         ChangedResponse = ChangedResponse Or RESPONSE_DISPLAY
                     End If
                 End If
-                If m <> EPS42State Then
-                    EPS42State = m
+                If new_state <> EPS42State Then
+                    EPS42State = new_state
                     ChangedResponse = ChangedResponse Or RESPONSE_STATE
                 End If
             End If
