@@ -25,7 +25,7 @@ Public Class TerminalProtocol
     Public Shared Auto_ReqNumber As Integer = 0
     Public Shared SaveLogEnabled As Boolean = True
 
-    ' Reponse flags
+    ' Response flags
     Private Const RESPONSE_STATE As Integer = 1
     Private Const RESPONSE_DISPLAY As Integer = 2
     Private Const RESPONSE_RECEIPT As Integer = 4
@@ -130,7 +130,7 @@ Public Class TerminalProtocol
     ''' </summary>
     Private Shared Sub SaveLog(ByVal direction As String, ByVal datebuf As DateTime, ByVal msg As String)
         Dim logfile As StreamWriter
-        Dim cr As String = Chr(37)
+        Dim cr_replacement As String = Chr(37)
 
         ' LogfileName stays empty until EPS42_Init runs, so nothing is logged before then.
         If LogfileName = "" Then
@@ -141,7 +141,7 @@ Public Class TerminalProtocol
             logfile = File.AppendText(LogfileName)
             ' Carriage returns inside a message become Chr(37) ("%"), which keeps each message
             ' on one log line.
-            msg = Replace(msg, vbCr, cr)
+            msg = Replace(msg, vbCr, cr_replacement)
             logfile.WriteLine(direction & " " & Format(datebuf, "yyyy.MM.dd HH:mm:ss,fff  ") & "  " & msg)
             logfile.Close()
 
