@@ -2,7 +2,7 @@ Public Class DccAndLoyaltyTests
     <Fact>
     Public Sub Exchange_rates_receipt_has_a_table_for_each_brand_with_every_rate()
         Using t As New Terminal()
-            Assert.Equal(3, t.Run(Function() TerminalProtocol.EPS42_DCCExchangeRates()))
+            Assert.Equal(TerminalProtocol.EPS42_States.TRANSACTION_SUCCESSFUL, t.Run(Function() TerminalProtocol.EPS42_DCCExchangeRates()))
             Assert.Equal("KURSABFRAGE" & vbNewLine & "ABGESCHLOSSEN", t.Display)
             Assert.Contains("UMRECHNUNGSKURSE", t.Merchant)
             Dim table As String = vbCrLf & Space(33) & vbCrLf & "             1 EUR =             " & vbCrLf & Space(33) & vbCrLf
@@ -36,7 +36,7 @@ Public Class DccAndLoyaltyTests
     <Fact>
     Public Sub Dcc_payment_prints_the_foreign_amount_and_the_rate()
         Using t As New Terminal()
-            Assert.Equal(3, t.Run(Function() TerminalProtocol.EPS42_SendMessage(CreditTests.Dcc(1250))))
+            Assert.Equal(TerminalProtocol.EPS42_States.TRANSACTION_SUCCESSFUL, t.Run(Function() TerminalProtocol.EPS42_SendMessage(CreditTests.Dcc(1250))))
             Assert.Equal("TRANSAKTION ERFOLGREICH" & vbNewLine & "Visa Credit     ", t.Display)
             Assert.Contains("Payment Amount:         USD 13,57", t.Customer)
             Assert.Contains("BETRAG                  USD 13,57", t.Merchant)
@@ -52,10 +52,10 @@ Public Class DccAndLoyaltyTests
     <Fact>
     Public Sub Loyalty_query_returns_the_card_number_and_the_return_nothing()
         Using t As New Terminal()
-            Assert.Equal(3, t.Run(Function() TerminalProtocol.EPS42_LoyaltyQuery()))
+            Assert.Equal(TerminalProtocol.EPS42_States.TRANSACTION_SUCCESSFUL, t.Run(Function() TerminalProtocol.EPS42_LoyaltyQuery()))
             Assert.Equal("TRANSAKTION ERFOLGREICH" & vbNewLine & "KUNDENKARTE     ", t.Display)
             Assert.Equal("9276001234567890", t.Orig)
-            Assert.Equal(3, t.Run(Function() TerminalProtocol.EPS42_Loyalty_ReturnCard()))
+            Assert.Equal(TerminalProtocol.EPS42_States.TRANSACTION_SUCCESSFUL, t.Run(Function() TerminalProtocol.EPS42_Loyalty_ReturnCard()))
             Assert.Equal("TRANSAKTION ERFOLGREICH" & vbNewLine & "KARTE ZURÜCK    ", t.Display)
             Assert.Equal("", t.Orig)
         End Using

@@ -4,7 +4,7 @@ Public Class PaymentTests
     <Fact>
     Public Sub Payment_gives_display_receipts_journal_and_log()
         Using t As New Terminal()
-            Assert.Equal(3, t.Run(Function() TerminalProtocol.EPS42_SendPayment(1250)))
+            Assert.Equal(TerminalProtocol.EPS42_States.TRANSACTION_SUCCESSFUL, t.Run(Function() TerminalProtocol.EPS42_SendPayment(1250)))
             Assert.Equal("TRANSAKTION ERFOLGREICH" & vbNewLine & "B-K  EUR   12,50", t.Display)
             For Each receipt In {t.Merchant, t.Customer}
                 Assert.Contains("B E Z A H L T         EUR   12,50", receipt)
